@@ -14,8 +14,8 @@ Namespace AppSupport
                 ' For example, on a usual install this gives C:\ProgramData\<company>\<product>,
                 ' with characters not allowed in file names replaced by "_".
                 dataFolder = Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData)
-                dataFolder = Path.Combine(dataFolder, NorthernApex.Utility.Misc.RemoveIllegalCharsInFileName(My.Application.Info.CompanyName, "_"))
-                dataFolder = Path.Combine(dataFolder, NorthernApex.Utility.Misc.RemoveIllegalCharsInFileName(My.Application.Info.ProductName, "_"))
+                dataFolder = Path.Combine(dataFolder, ReplaceInvalidFileNameChars(My.Application.Info.CompanyName, "_"))
+                dataFolder = Path.Combine(dataFolder, ReplaceInvalidFileNameChars(My.Application.Info.ProductName, "_"))
             End If
             Return dataFolder
         End Function

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports NorthernApex.Logger
 
 Namespace GalriTec.Evermark.UnitMaster
     Public Class App
@@ -22,7 +21,7 @@ Namespace GalriTec.Evermark.UnitMaster
                 File.Move(cpName, newName)
                 Configuration = New AppConfig()
                 Configuration.Initialize()
-                AppLogger.LogMsgUncond(LogLevel.Info, "The configuration file is probably bad: deleted to create anew: {0}", ex)
+                ActivityLogger.Log(String.Format("The configuration file is probably bad: deleted to create anew: {0}", ex))
             End Try
 
         End Sub
