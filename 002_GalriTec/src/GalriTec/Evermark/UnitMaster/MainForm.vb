@@ -11,7 +11,6 @@ Namespace GalriTec.Evermark.UnitMaster
         End Sub
 
         Protected Overrides Sub OnLoad(e As EventArgs)
-            StartPosition = FormStartPosition.Manual
             Bounds = App.Configuration.Bounds
             WindowState = App.Configuration.WindowState
             MyBase.OnLoad(e)
