@@ -262,7 +262,8 @@ namespace Security.Helpers
         internal static byte[] ComputeHash2(byte[] m)
         {
             if (!IsFipsEnforced())
-                return new MD5CryptoServiceProvider().ComputeHash(m);
+                using (MD5CryptoServiceProvider md5 = new MD5CryptoServiceProvider())
+                    return md5.ComputeHash(m);
             return ComputeMd5Managed(m);
         }
 
@@ -369,16 +370,20 @@ namespace Security.Helpers
       // The 16-byte MD5 digest matches the 128-bit block size that the IV requires.
       byte[] IV = CryptoHelper.ComputeHash2(System.Text.Encoding.Unicode.GetBytes(n));
       System.IO.MemoryStream ms = new System.IO.MemoryStream();
-      SymmetricAlgorithm crypt = CreateSymmetricAlgorithm();
-      crypt.Key = Key;
-      crypt.IV = IV;
-      CryptoStream cs = new CryptoStream((System.IO.Stream)ms,
-      (ICryptoTransform)crypt.CreateEncryptor(),
-      System.Security.Cryptography.CryptoStreamMode.Write);
-      cs.Write(input, 0, input.Length);
-      // Close flushes the final padded block into ms. ToArray must come after it, or the output is
-      // truncated.
-      cs.Close();
+      using (SymmetricAlgorithm crypt = CreateSymmetricAlgorithm())
+      {
+        crypt.Key = Key;
+        crypt.IV = IV;
+        using (CryptoStream cs = new CryptoStream((System.IO.Stream)ms,
+        (ICryptoTransform)crypt.CreateEncryptor(),
+        System.Security.Cryptography.CryptoStreamMode.Write))
+        {
+          cs.Write(input, 0, input.Length);
+          // Close flushes the final padded block into ms. ToArray must come after it, or the output
+          // is truncated.
+          cs.Close();
+        }
+      }
       return System.Convert.ToBase64String(ms.ToArray());
     }
 

@@ -94,6 +94,18 @@ Public Class StationTests
         ActivityLogger.Log("Unit scanned")
         Assert.Matches("^\d+/\d+/\d{4} \d+:\d\d:\d\d [AP]M Unit scanned$", File.ReadAllLines(LogFile).Last())
         Thread.CurrentThread.CurrentCulture = culture
+        ' On a machine without the log folder, the first line makes it.
+        Dim pathField = GetType(ActivityLogger).GetField("LogPathName", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim fixedPath = pathField.GetValue(Nothing)
+        Dim folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        pathField.SetValue(Nothing, Path.Combine(folder, "ActivityLog", "ActivityLog.txt"))
+        Try
+            ActivityLogger.Log("Unit scanned")
+        Finally
+            pathField.SetValue(Nothing, fixedPath)
+        End Try
+        Assert.EndsWith("Unit scanned", File.ReadAllLines(Path.Combine(folder, "ActivityLog", "ActivityLog.txt")).Single())
+        Directory.Delete(folder, True)
     End Sub
 
     <Fact>

@@ -10,8 +10,9 @@ Namespace GalriTec.Evermark.UnitMaster
         Private Shared LogPathName As String = "C:\Logs\ActivityLog\" & LogIDName
 
         Public Shared Sub Log(ByVal message As String)
-            ' AppendText creates a missing file but not a missing folder. Each call opens and
-            ' closes the file.
+            ' AppendText creates a missing file but not a missing folder, so the folder is made
+            ' first. Each call opens and closes the file.
+            Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(LogPathName)))
             Using w As StreamWriter = File.AppendText(LogPathName)
                 Dim s As String = DateTime.Now.ToString()
                 Dim value As String

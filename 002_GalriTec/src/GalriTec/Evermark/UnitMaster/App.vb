@@ -14,7 +14,7 @@ Namespace GalriTec.Evermark.UnitMaster
             Catch ex As Exception
                 Dim cpName = DirectCast(Configuration.Provider, Westwind.Utilities.Configuration.ConfigurationFileConfigurationProvider(Of AppConfig)).ConfigurationFile
                 Dim newName = Path.Combine(Path.GetDirectoryName(cpName),
-                                    String.Format("{0}_invalid_at_{1}.xml", AppConfig.NamespaceName, Now.ToString("yyyy-MM-dd-mm-ss-fff"))
+                                    String.Format("{0}_invalid_at_{1}.xml", AppConfig.NamespaceName, Now.ToString("yyyy-MM-dd-HH-mm-ss-fff"))
                                     )
                 ' Moving keeps the bad file for inspection. If this move or the second Initialize
                 ' throws, App fails to initialize and cannot be used.

@@ -104,7 +104,7 @@ Namespace GalriTec.Evermark.UnitMaster
             CoreEndPointName = "netTcp_CoreMain"
             StationName = "Scanning Station"
             MachineCenter = ""
-            MachineCenter = ""
+            MachineID = ""
             CurrentProductionRun = 0
             InstalledResourceCode = "ZEBRATEC-S"
             VerboseLoggingEnabled = False
