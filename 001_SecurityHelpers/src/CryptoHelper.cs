@@ -37,7 +37,7 @@ namespace Security.Helpers
             /// refused under FIPS policy. Input is split into 64-byte blocks, each mixed through 64
             /// steps into the four state words a, b, c, d.
             /// </summary>
-            internal static byte[] ComputeMd5Managed(byte[] m)
+            internal static byte[] ComputeMd5Managed(byte[] message)
             {
                 UInt32[] block = new UInt32[16];
             
@@ -48,22 +48,22 @@ namespace Security.Helpers
                 // Pads so the bit length is 448 mod 512, leaving 8 bytes for the length. With 0
                 // bytes, padBits is 448 and paddedLength is 0 + 56 + 8 = 64. With 55 bytes,
                 // padBits is 8 and paddedLength is 64. With 56 bytes the remainder is 0.
-                int remainder = (448 - (m.Length * 8) % 512);
+                int remainder = (448 - (message.Length * 8) % 512);
                 padBits = (UInt32)(((remainder + 512) % 512));
                 // At least one padding byte is always needed to hold the 0x80 marker. So a zero
                 // remainder becomes a whole extra 512 bits: 56 bytes gives 56 + 64 + 8 = 128.
                 if (padBits == 0)
                     padBits = 512;
-                paddedLength = (UInt32)(m.Length + padBits / 8 + 8);
-                bitLength = (UInt64)(m.Length) * (UInt64)8;
+                paddedLength = (UInt32)(message.Length + padBits / 8 + 8);
+                bitLength = (UInt64)(message.Length) * (UInt64)8;
                 padded = new byte[paddedLength];
-            for (int i = 0; i < m.Length; i++)
+            for (int i = 0; i < message.Length; i++)
                 {
-                    padded[i] = m[i];
+                    padded[i] = message[i];
                 }
                 // Marks the end of the message with a single 1 bit. The remaining padding bytes
                 // stay zero from the array allocation.
-                padded[m.Length] |= 0x80;
+                padded[message.Length] |= 0x80;
                 for (int i = 8; i > 0; i--)
                 {
                     // Writes the bit length little-endian into the last 8 bytes. When i is 8, the
@@ -96,7 +96,7 @@ namespace Security.Helpers
                     savedB = b;
                     savedC = c;
                     savedD = d;
-                    // The register order rotates a, d, c, b on each step. The final argument is
+                    // The register order rotates a, d, c, b on each step. The seventh argument is
                     // the 1-based index into md5Table. Reordering any call changes the digest.
                     Round1(ref a, b, c, d, 0, 7, 1, block);
                     Round1(ref d, a, b, c, 1, 12, 2, block);
@@ -177,28 +177,28 @@ namespace Security.Helpers
                 Array.Copy(BitConverter.GetBytes(d), 0, digest, 12, 4);
                 return digest;
             }
-            private static void Round1(ref UInt32 m, UInt32 n, UInt32 o, UInt32 p, UInt32 q, UInt16 r, UInt32 s, UInt32[] t)
+            private static void Round1(ref UInt32 a, UInt32 b, UInt32 c, UInt32 d, UInt32 wordIndex, UInt16 shift, UInt32 tableIndex, UInt32[] block)
             {
-                m = n + RotateLeft((m + ((n & o) | (~n & p)) + t[q] + md5Table[s - 1]), r);
+                a = b + RotateLeft((a + ((b & c) | (~b & d)) + block[wordIndex] + md5Table[tableIndex - 1]), shift);
             }
-            private static void Round2(ref UInt32 m, UInt32 n, UInt32 o, UInt32 p, UInt32 q, UInt16 r, UInt32 s, UInt32[] t)
+            private static void Round2(ref UInt32 a, UInt32 b, UInt32 c, UInt32 d, UInt32 wordIndex, UInt16 shift, UInt32 tableIndex, UInt32[] block)
             {
-                m = n + RotateLeft((m + ((n & p) | (o & ~p)) + t[q] + md5Table[s - 1]), r);
+                a = b + RotateLeft((a + ((b & d) | (c & ~d)) + block[wordIndex] + md5Table[tableIndex - 1]), shift);
             }
-            private static void Round3(ref UInt32 m, UInt32 n, UInt32 o, UInt32 p, UInt32 q, UInt16 r, UInt32 s, UInt32[] t)
+            private static void Round3(ref UInt32 a, UInt32 b, UInt32 c, UInt32 d, UInt32 wordIndex, UInt16 shift, UInt32 tableIndex, UInt32[] block)
             {
-                m = n + RotateLeft((m + (n ^ o ^ p) + t[q] + md5Table[s - 1]), r);
+                a = b + RotateLeft((a + (b ^ c ^ d) + block[wordIndex] + md5Table[tableIndex - 1]), shift);
             }
-            private static void Round4(ref UInt32 m, UInt32 n, UInt32 o, UInt32 p, UInt32 q, UInt16 r, UInt32 s, UInt32[] t)
+            private static void Round4(ref UInt32 a, UInt32 b, UInt32 c, UInt32 d, UInt32 wordIndex, UInt16 shift, UInt32 tableIndex, UInt32[] block)
             {
-                m = n + RotateLeft((m + (o ^ (n | ~p)) + t[q] + md5Table[s - 1]), r);
+                a = b + RotateLeft((a + (c ^ (b | ~d)) + block[wordIndex] + md5Table[tableIndex - 1]), shift);
             }
             /// <summary>
-            /// n is always one of the shift amounts passed by the round calls, between 4 and 23.
+            /// shift is always one of the shift amounts passed by the round calls, between 4 and 23.
             /// </summary>
-            private static UInt32 RotateLeft(UInt32 m, UInt16 n)
+            private static UInt32 RotateLeft(UInt32 value, UInt16 shift)
             {
-                return (m >> (32 - n)) | (m << n);
+                return (value >> (32 - shift)) | (value << shift);
             }
         
 
@@ -259,46 +259,46 @@ namespace Security.Helpers
         /// Both branches return a 16-byte MD5 digest of the same input, so callers see identical
         /// results either way.
         /// </summary>
-        internal static byte[] ComputeHash2(byte[] m)
+        internal static byte[] ComputeHash2(byte[] message)
         {
             if (!IsFipsEnforced())
                 using (MD5CryptoServiceProvider md5 = new MD5CryptoServiceProvider())
-                    return md5.ComputeHash(m);
-            return ComputeMd5Managed(m);
+                    return md5.ComputeHash(message);
+            return ComputeMd5Managed(message);
         }
 
         /// <summary>
         /// Treats the decoded bytes as UTF-16 little-endian. Invalid Base64 throws FormatException,
         /// and null throws ArgumentNullException.
         /// </summary>
-        internal static string DecodeBase64Unicode(string m)
+        internal static string DecodeBase64Unicode(string base64)
     {
-      return Encoding.Unicode.GetString(Convert.FromBase64String(m));
+      return Encoding.Unicode.GetString(Convert.FromBase64String(base64));
     }
 
-    internal static object GetAssemblyLocation(object m)
+    internal static object GetAssemblyLocation(object source)
     {
       try
       {
         // A non-Assembly argument makes the cast throw here and in the next block. That is caught,
         // leaving only the reflection attempt.
-        if (File.Exists(((Assembly)m).Location))
-          return ((Assembly)m).Location;
+        if (File.Exists(((Assembly)source).Location))
+          return ((Assembly)source).Location;
       }
       catch { }
       try
       {
         // Removing only the prefix leaves forward slashes and any URI escaping in place.
         // File.Exists fails for a path those make unreadable, and the next attempt runs.
-        if (File.Exists(((Assembly)m).GetName().CodeBase.ToString().Replace
+        if (File.Exists(((Assembly)source).GetName().CodeBase.ToString().Replace
           ("file:///", "")))
-          return ((Assembly)m).GetName().CodeBase.ToString().Replace("file:///", "");
+          return ((Assembly)source).GetName().CodeBase.ToString().Replace("file:///", "");
       }
       catch { }
       try
       {
-        if (File.Exists(m.GetType().GetProperty("Location").GetValue(m, new object[] { }).ToString()))
-          return m.GetType().GetProperty("Location").GetValue(m, new object[] { }).ToString();
+        if (File.Exists(source.GetType().GetProperty("Location").GetValue(source, new object[] { }).ToString()))
+          return source.GetType().GetProperty("Location").GetValue(source, new object[] { }).ToString();
       }
       catch { }
       return "";
@@ -359,16 +359,16 @@ namespace Security.Helpers
     }
 
     /// <summary>
-    /// Returns Base64 of the ciphertext of m encoded as UTF-16. The IV is derived from n, so the
-    /// same m and n always give the same output.
+    /// Returns Base64 of the ciphertext of text encoded as UTF-16. The IV is derived from seed, so
+    /// the same text and seed always give the same output.
     /// </summary>
-    internal static string EncryptUnicode(string m, string n)
+    internal static string EncryptUnicode(string text, string seed)
     {
-      byte[] input = Encoding.Unicode.GetBytes(m);
+      byte[] input = Encoding.Unicode.GetBytes(text);
       // Placeholder: supply the real 32-byte key.
       byte[] Key = new byte[32];
       // The 16-byte MD5 digest matches the 128-bit block size that the IV requires.
-      byte[] IV = CryptoHelper.ComputeHash2(System.Text.Encoding.Unicode.GetBytes(n));
+      byte[] IV = CryptoHelper.ComputeHash2(System.Text.Encoding.Unicode.GetBytes(seed));
       System.IO.MemoryStream ms = new System.IO.MemoryStream();
       using (SymmetricAlgorithm crypt = CreateSymmetricAlgorithm())
       {
