@@ -49,13 +49,13 @@ namespace Security.Helpers
                 // bytes, padBits is 448 and paddedLength is 0 + 56 + 8 = 64. With 55 bytes,
                 // padBits is 8 and paddedLength is 64. With 56 bytes the remainder is 0.
                 int remainder = (448 - (message.Length * 8) % 512);
-                padBits = (UInt32)(((remainder + 512) % 512));
+                padBits = (UInt32)((remainder + 512) % 512);
                 // At least one padding byte is always needed to hold the 0x80 marker. So a zero
                 // remainder becomes a whole extra 512 bits: 56 bytes gives 56 + 64 + 8 = 128.
                 if (padBits == 0)
                     padBits = 512;
                 paddedLength = (UInt32)(message.Length + padBits / 8 + 8);
-                bitLength = (UInt64)(message.Length) * (UInt64)8;
+                bitLength = (UInt64)message.Length * 8;
                 padded = new byte[paddedLength];
             for (int i = 0; i < message.Length; i++)
                 {
@@ -290,9 +290,8 @@ namespace Security.Helpers
       {
         // Removing only the prefix leaves forward slashes and any URI escaping in place.
         // File.Exists fails for a path those make unreadable, and the next attempt runs.
-        if (File.Exists(((Assembly)source).GetName().CodeBase.ToString().Replace
-          ("file:///", "")))
-          return ((Assembly)source).GetName().CodeBase.ToString().Replace("file:///", "");
+        if (File.Exists(((Assembly)source).GetName().CodeBase.Replace("file:///", "")))
+          return ((Assembly)source).GetName().CodeBase.Replace("file:///", "");
       }
       catch { }
       try
@@ -368,15 +367,13 @@ namespace Security.Helpers
       // Placeholder: supply the real 32-byte key.
       byte[] Key = new byte[32];
       // The 16-byte MD5 digest matches the 128-bit block size that the IV requires.
-      byte[] IV = CryptoHelper.ComputeHash2(System.Text.Encoding.Unicode.GetBytes(seed));
-      System.IO.MemoryStream ms = new System.IO.MemoryStream();
+      byte[] IV = ComputeHash2(Encoding.Unicode.GetBytes(seed));
+      MemoryStream ms = new MemoryStream();
       using (SymmetricAlgorithm crypt = CreateSymmetricAlgorithm())
       {
         crypt.Key = Key;
         crypt.IV = IV;
-        using (CryptoStream cs = new CryptoStream((System.IO.Stream)ms,
-        (ICryptoTransform)crypt.CreateEncryptor(),
-        System.Security.Cryptography.CryptoStreamMode.Write))
+        using (CryptoStream cs = new CryptoStream(ms, crypt.CreateEncryptor(), CryptoStreamMode.Write))
         {
           cs.Write(input, 0, input.Length);
           // Close flushes the final padded block into ms. ToArray must come after it, or the output
@@ -384,7 +381,7 @@ namespace Security.Helpers
           cs.Close();
         }
       }
-      return System.Convert.ToBase64String(ms.ToArray());
+      return Convert.ToBase64String(ms.ToArray());
     }
 
     internal static bool AlwaysTrueA()
