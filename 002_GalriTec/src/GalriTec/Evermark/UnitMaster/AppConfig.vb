@@ -101,18 +101,18 @@ Namespace GalriTec.Evermark.UnitMaster
         Public Sub SetDefaults()
             Bounds = DefaultBounds
             WindowState = DefaultWindowState
-            CoreEndPointName = "netTcp_CoreMain"
-            StationName = "Scanning Station"
-            MachineCenter = ""
-            MachineID = ""
-            CurrentProductionRun = 0
+            CoreEndPointName = DefaultCoreEndPointName
+            StationName = DefaultStationName
+            MachineCenter = DefaultMachineCenter
+            MachineID = DefaultMachineID
+            CurrentProductionRun = DefaultCurrentProductionRun
             InstalledResourceCode = "ZEBRATEC-S"
-            VerboseLoggingEnabled = False
+            VerboseLoggingEnabled = DefaultVerboseLoggingEnabled
             Printer_IP_Address = ""
             Previous_Time_Interval = DefaultPreviousTimeInterval
-            Msg_Warning_Interval = 5
-            BarcodeRepeaterComPort = "COM1"
-            BarcodeRepeaterEnabled = False
+            Msg_Warning_Interval = DefaultMsgWarningInterval
+            BarcodeRepeaterComPort = DefaultBarcodeRepeaterComPort
+            BarcodeRepeaterEnabled = DefaultBarcodeRepeaterEnabled
         End Sub
 
         Public Sub New()
